@@ -4,7 +4,7 @@ Partial Class USBMessageFilter
     'Form overrides dispose to clean up the component list.
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 
-        If Me.InvokeRequired Then
+        If disposing AndAlso Me.InvokeRequired Then
             Dim MyDisposeInvoker As New DisposeDelegate(AddressOf Dispose)
             Me.Invoke(MyDisposeInvoker, New Object() {disposing})
         Else

@@ -494,6 +494,22 @@ Public Class UsbHid : Implements IDisposable
         Finalize()
     End Sub
 
+    ''' <summary>
+    ''' Closes the handles that FindHids opened and marks them invalid, so they are closed once and a
+    ''' later exchange returns False.
+    ''' </summary>
+    Protected Overrides Sub Finalize()
+        For Each MyHandle As Int32 In New Int32() {HIDHandle, ReadHandle, WriteHandle}
+            If Not (MyHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE) Then
+                FileIOApiDeclarations.CloseHandle(MyHandle)
+            End If
+        Next
+        HIDHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+        ReadHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+        WriteHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+        MyBase.Finalize()
+    End Sub
+
     ' Routines used to raise Warning events and fire changes
     Friend Shared MyDeviceManagement As New DeviceManagement
     ''' <summary>
