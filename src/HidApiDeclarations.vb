@@ -7,8 +7,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class HidApiDeclarations
 
-    Public Const HIDP_STATUS_SUCCESS As Int32 = &H110000
-
     <StructLayout(LayoutKind.Sequential)> _
     Public Structure HIDD_ATTRIBUTES
         Public Size As Int32

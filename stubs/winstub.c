@@ -93,12 +93,12 @@ static queue *queue_for(const char *path)
     return &queues[0];
 }
 
-/* The open file handle h whose device is still listed, else NULL. */
-static handle *device_handle(int h)
+/* The open file handle h whose device is still listed, else NULL; found, if given, gets the device. */
+static handle *device_handle(int h, device *found)
 {
     int i = h - FIRST_HANDLE;
     if (i < 0 || i >= MAXHANDLE || !handles[i].used || handles[i].is_event) return NULL;
-    return find_device(handles[i].path, NULL) ? &handles[i] : NULL;
+    return find_device(handles[i].path, found) ? &handles[i] : NULL;
 }
 
 static handle *event_handle(intptr_t h)
@@ -165,7 +165,7 @@ int CloseHandle(int h) { return cancel(h, 1); }
 int WriteFile(int h, const uint8_t *buffer, int length, int *written, void *overlapped)
 {
     pthread_mutex_lock(&lock);
-    handle *d = device_handle(h);
+    handle *d = device_handle(h, NULL);
     int ok = d && (d->access & 0x40000000) && length == REPORT;
     if (ok) {
         queue *q = queue_for(d->path);
@@ -182,7 +182,7 @@ int WriteFile(int h, const uint8_t *buffer, int length, int *written, void *over
 int ReadFile(int h, uint8_t *buffer, int length, int *read, OVERLAPPED *ov)
 {
     pthread_mutex_lock(&lock);
-    handle *d = device_handle(h);
+    handle *d = device_handle(h, NULL);
     int error = !d ? 1167 : !(d->access & 0x80000000) || !ov || length < REPORT ? 87 : 0;
     if (!error) {
         queue *q = queue_for(d->path);
@@ -225,8 +225,7 @@ int HidD_GetAttributes(int h, HIDD_ATTRIBUTES *attributes)
 {
     device dev;
     pthread_mutex_lock(&lock);
-    handle *d = device_handle(h);
-    int ok = d && find_device(d->path, &dev);
+    int ok = device_handle(h, &dev) != NULL;
     pthread_mutex_unlock(&lock);
     if (!ok) return fail(1167, 0);
     attributes->VendorID = dev.vid;
@@ -239,7 +238,7 @@ int HidD_GetAttributes(int h, HIDD_ATTRIBUTES *attributes)
 int HidD_GetPreparsedData(int h, void **data)
 {
     pthread_mutex_lock(&lock);
-    int ok = device_handle(h) != NULL;
+    int ok = device_handle(h, NULL) != NULL;
     pthread_mutex_unlock(&lock);
     if (!ok) return fail(1167, 0);
     *data = calloc(1, sizeof(HIDP_CAPS));
@@ -256,7 +255,7 @@ int HidD_FreePreparsedData(void *data) { free(data); return 1; }
 int HidD_FlushQueue(int h)
 {
     pthread_mutex_lock(&lock);
-    handle *d = device_handle(h);
+    handle *d = device_handle(h, NULL);
     if (d) queue_for(d->path)->count = 0;
     pthread_mutex_unlock(&lock);
     return d ? 1 : fail(1167, 0);
@@ -265,7 +264,7 @@ int HidD_FlushQueue(int h)
 int HidD_SetNumInputBuffers(int h, int count)
 {
     pthread_mutex_lock(&lock);
-    handle *d = device_handle(h);
+    handle *d = device_handle(h, NULL);
     int ok = d && count >= 2 && count <= MAXQ;
     if (ok) { queue *q = queue_for(d->path); q->cap = count; if (q->count > count) q->count = count; }
     pthread_mutex_unlock(&lock);
@@ -381,8 +380,10 @@ intptr_t RegisterDeviceNotification(intptr_t window, const uint8_t *filter, int 
         registrations[r].used = 1;
         registrations[r].hwnd = window;
         memcpy(&registrations[r].guid, filter + 12, sizeof(GUID));
-        if (!poller_started) count_before = list_devices(before);
-        if (!poller_started) poller_started = pthread_create(&poller, NULL, poll_devices, NULL) == 0;
+        if (!poller_started) {
+            count_before = list_devices(before);
+            poller_started = pthread_create(&poller, NULL, poll_devices, NULL) == 0;
+        }
     }
     pthread_mutex_unlock(&lock);
     return r < 8 ? r + 1 : fail(8, 0);
