@@ -158,10 +158,11 @@ Public Class USBMessageFilter
         ' Marshal data from the unmanaged block DevBroadcastDeviceInterfaceBuffer to 
         ' the managed object
         Marshal.PtrToStructure(MyDevBroadcastDeviceInterfaceBuffer, devBroadcastInterface)
+        Marshal.FreeHGlobal(MyDevBroadcastDeviceInterfaceBuffer)
 
         ' A zero handle means registration failed. Only a Warning results, and no attach or remove
         ' events will follow.
-        If Notification_Handle.ToInt32 = IntPtr.Zero.ToInt32 Then
+        If Notification_Handle = IntPtr.Zero Then
             UsbHid.OnWarning("error registering for USB attach/detach events")
         End If
 

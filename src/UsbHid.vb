@@ -170,6 +170,7 @@ Public Class UsbHid : Implements IDisposable
                 Dim i As Integer = 0
                 Do
                     Dim MyUsbHid As New UsbHid
+                    Dim MyNewUsbHid As UsbHid = MyUsbHid
                     ' Zero access opens a query-only handle, which lets HidD_GetAttributes run
                     ' even on devices that refuse read or write access.
                     MyUsbHid.HIDHandle = FileIOApiDeclarations.CreateFile(hid_paths(i), 0, FileIOApiDeclarations.FILE_SHARE_READ Or FileIOApiDeclarations.FILE_SHARE_WRITE, _
@@ -199,27 +200,27 @@ Public Class UsbHid : Implements IDisposable
                             If ((MyUsbHid.MyHID.DeviceAttributes.VendorID = MyVendorID) And _
                                 (MyUsbHid.MyHID.DeviceAttributes.ProductID = MyProductID)) Then
                                 '   Both the Vendor ID and Product ID match.
-                                MyUsbHid.MyDeviceDetected = False
+                                MyUsbHid.MyDeviceDetected = True
                                 ' This path match is case-sensitive, unlike Pathname_Matches.
                                 MyUsbHid.MyDevicePathName = hid_paths(i)
                                 ' Drop the device if another pathname is searched for.
                                 If (Not (search_for_device_pathname = "") And Not (MyUsbHid.MyDevicePathName = search_for_device_pathname)) Then
-                                    ' Only the query handle is closed here, since no read or write
-                                    ' handle exists yet.
-                                    FileIOApiDeclarations.CloseHandle(MyUsbHid.HIDHandle)
+                                    ' Only the query handle is open yet. Dispose closes it and marks it
+                                    ' closed, so the finalizer can't close it again.
+                                    MyUsbHid.Dispose()
                                     MyUsbHid = Nothing
                                 End If
                             Else
                                 ' Close this handle that was acquired to query this device
                                 MyUsbHid.MyDeviceDetected = False
                                 '
-                                FileIOApiDeclarations.CloseHandle(MyUsbHid.HIDHandle)
+                                MyUsbHid.Dispose()
                                 MyUsbHid = Nothing
                             End If
                         Else
                             'There was a problem in retrieving the information.
-                            MyUsbHid.MyDeviceDetected = True
-                            FileIOApiDeclarations.CloseHandle(MyUsbHid.HIDHandle)
+                            MyUsbHid.MyDeviceDetected = False
+                            MyUsbHid.Dispose()
                             MyUsbHid = Nothing
 
                         End If
@@ -264,6 +265,7 @@ Public Class UsbHid : Implements IDisposable
                         If MyUsbHid.ReadHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE Then
                             ' Can't read from the device because we can't get a READ handle to it
                             MyUsbHid.ExclusiveAccess = True
+                            MyUsbHid.Dispose()
                         Else
                             ' ***
                             ' API function: CreateFile
@@ -289,6 +291,8 @@ Public Class UsbHid : Implements IDisposable
                     End If
 
                     i = i + 1
+                    ' Instances that are not handed out leave Usb_Hids.
+                    If Not HidList.Contains(MyNewUsbHid) Then Usb_Hids.Remove(MyNewUsbHid)
 
                     ' Checked after each slot, so a non-empty path ends the search at the first
                     ' device kept.
@@ -484,7 +488,8 @@ Public Class UsbHid : Implements IDisposable
 #Region " IDisposable Support "
 
     ''' <summary>
-    ''' Holds every UsbHid ever constructed and is scanned by path on each removal notice.
+    ''' Holds every UsbHid constructed, less those that FindHids does not hand out, and is scanned by
+    ''' path on each removal notice.
     ''' </summary>
     Public Shared Usb_Hids As New List(Of UsbHid)
 

@@ -56,8 +56,10 @@ Public Class UsbHidTests
     <Fact>
     Public Sub FindHidsKeepsTheAdaptersAndSkipsOtherHids()
         Plug(AdapterA, OtherHid, AdapterB)
+        Dim Before As Integer = UsbHid.Usb_Hids.Count
         Dim Found As ArrayList = UsbHid.FindHids("")
         Assert.Equal({PathOf(AdapterA), PathOf(AdapterB)}, Found.Cast(Of UsbHid).Select(Function(h) h.MyDevicePathName))
+        Assert.Equal(Before + 2, UsbHid.Usb_Hids.Count)
     End Sub
 
     <Fact>
