@@ -117,7 +117,6 @@ Public Class UsbHid : Implements IDisposable
         MyHID = New Hid
         MyDeviceHasBeenDetached = False
         MyDebugging = New Debugging
-        MyHID = New Hid
         Usb_Hids.Add(Me)
     End Sub
     ''' <summary>
@@ -131,8 +130,6 @@ Public Class UsbHid : Implements IDisposable
         Try
             Dim HidList As New ArrayList
             Dim MyHidGuid As System.Guid = System.Guid.Empty
-            'Set by call to API procedure Initialise.
-            Dim ExclusiveAccess As Boolean = False
 
             Dim MySecurityAttributes As New FileIOApiDeclarations.SECURITY_ATTRIBUTES
 
@@ -161,8 +158,6 @@ Public Class UsbHid : Implements IDisposable
             HidApiDeclarations.HidD_GetHidGuid(MyHidGuid)
             ' Kept in the shared hidGuid field for use beyond this search.
             hidGuid = MyHidGuid
-
-            Dim str_guid As String = MyHidGuid.ToString
 
             ' Fill an array with the device path names of all attached HIDs.
 
