@@ -85,7 +85,7 @@ Public Class USBMessageFilter
 #Region "DLL imports declarations needed by this Filterclass"
 
 
-    Public Declare Function RegisterDeviceNotification Lib "user32.DLL" (ByVal IntPtr As System.IntPtr, _
+    Public Declare Function RegisterDeviceNotification Lib "user32.DLL" (ByVal hRecipient As System.IntPtr, _
         ByVal NotificationFilter As System.IntPtr, _
         ByVal Flags As Int32) As System.IntPtr
 

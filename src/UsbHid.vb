@@ -231,7 +231,7 @@ Public Class UsbHid : Implements IDisposable
                         MyUsbHid.HIDUsage = MyUsbHid.MyHID.GetHIDUsage(MyUsbHid.MyHID.Capabilities)
 
                         ' Sets the driver's input buffer count to 64 on the query handle.
-                        MyUsbHid.GetInputReportBufferSize()
+                        MyUsbHid.SetNumberOfInputBuffers()
 
 
                         ' ***
@@ -374,15 +374,15 @@ Public Class UsbHid : Implements IDisposable
                     ' This buffer holds 65 bytes: byte 0 is report id 0 and bytes 1 to 64 carry
                     ' data. length must not exceed 64. For example, length = 8 puts buf(0)..buf(7)
                     ' in bytes 1..8 and leaves the rest zero.
-                    Dim sector_buffer(64) As Byte
+                    Dim output_report_buffer(64) As Byte
                     Dim byte_index As Int32
-                    sector_buffer(0) = &H0
+                    output_report_buffer(0) = &H0
                     For byte_index = 1 To length
-                        sector_buffer(byte_index) = buf(byte_index - 1)
+                        output_report_buffer(byte_index) = buf(byte_index - 1)
                     Next
 
                     Dim output_report As New Hid.OutputReport
-                    my_success = output_report.Write(sector_buffer, WriteHandle)
+                    my_success = output_report.Write(output_report_buffer, WriteHandle)
                 End If
 
                 ' Read in the Input report byte length buffer
@@ -395,10 +395,10 @@ Public Class UsbHid : Implements IDisposable
                     ReDim InputReportBuffer(MyHID.Capabilities.InputReportByteLength - 1)
 
                     Dim InputReport As New Hid.InputReport
-                    Dim myresult As Boolean
-                    ' myresult receives the detected flag from the read and is not used
+                    Dim device_detected As Boolean
+                    ' device_detected receives the detected flag from the read and is not used
                     ' afterwards.
-                    InputReport.Read(ReadHandle, HIDHandle, WriteHandle, myresult, InputReportBuffer, my_success)
+                    InputReport.Read(ReadHandle, HIDHandle, WriteHandle, device_detected, InputReportBuffer, my_success)
                 End If
 
                 If my_success Then
@@ -413,9 +413,9 @@ Public Class UsbHid : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Despite the name, this sets the input buffer count to 64 and does not read any size.
+    ''' Sets the driver's input buffer count to 64.
     ''' </summary>
-    Private Sub GetInputReportBufferSize()
+    Private Sub SetNumberOfInputBuffers()
         Try
             Const InputReportBufferSize As Integer = 64
             MyHID.SetNumberOfInputBuffers(HIDHandle, InputReportBufferSize)
